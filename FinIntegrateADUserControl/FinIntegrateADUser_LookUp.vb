@@ -32,14 +32,17 @@ Public Class FinIntegrateADUser_LookUp
     ''' Chooses the row whose sColumn holds oValue; with no such row nothing is chosen.
     ''' </summary>
     Public Sub ReturnID(ByVal oValue As Object, ByVal sColumn As String)
+        Dim iFound As Integer = -1
         LoadRows()
-        SelectedIndex = -1
         For iIndex As Integer = 0 To Items.Count - 1
             If CType(Items(iIndex), DataRowView)(sColumn).ToString = oValue.ToString Then
-                SelectedIndex = iIndex
+                iFound = iIndex
                 Exit For
             End If
         Next
+        ' A list bound to rows takes -1 only at the second try.
+        SelectedIndex = iFound
+        SelectedIndex = iFound
     End Sub
 
     Protected Overrides Sub OnDropDown(ByVal e As EventArgs)
@@ -55,6 +58,7 @@ Public Class FinIntegrateADUser_LookUp
         End Using
         DisplayMember = ReturnValue
         DataSource = tblRows
+        SelectedIndex = -1
         SelectedIndex = -1
     End Sub
 End Class

@@ -59,6 +59,53 @@ Friend Module Support
         End Try
     End Sub
 
+    Public FinIntegrateFolder As String
+
+    ''' <summary>
+    ''' The path the forms take before the user form: a data file opened, the FinIntegrate folder
+    ''' saved, and no connection loaded yet.
+    ''' </summary>
+    Public Sub OpenWithFinIntegrateFolder()
+        OpenNewDataFile()
+        Dim folder As New clsFinIntegrate, txtLocation As New TextBox With {.Text = FinIntegrateFolder}
+        folder.gf_IntializeForm(txtLocation)
+        folder.gf_SaveRecord(New ErrorProvider, txtLocation)
+        clsConnection.strConnection = ""
+    End Sub
+
+    Public Function Query(sSql As String) As DataTable
+        Return clsConnection.gf_ExecuteDataset(sSql).Tables(0)
+    End Function
+
+    ''' <summary>
+    ''' The user form's controls on a form, initialised as the form does.
+    ''' </summary>
+    Friend Class UserForm
+        Inherits Form
+        Public ReadOnly User As New clsFinIntegrateUser, Errors As New ErrorProvider
+        Public ReadOnly dgvSummary As New FinIntegrateADUser_DataGridView_Ext, cboGroupFile As New FinIntegrateADUser_LookUp
+        Public ReadOnly txtUserId As New TextBox, txtUserName As New TextBox, cboUserGroup As New ComboBox
+        Public blnCloseForm As Boolean
+
+        Public Sub New(Optional bRetrieve As Boolean = False)
+            Controls.AddRange({dgvSummary, cboGroupFile, txtUserId, txtUserName, cboUserGroup})
+            User.gf_IntializeForm(dgvSummary, txtUserId, cboUserGroup, cboGroupFile, blnCloseForm, bRetrieve)
+        End Sub
+
+        ''' <summary>Fills the form for a user and validates it, as the save button does first.</summary>
+        Public Function FillAndValidate(sLogin As String, iGroup As Integer, oGroupFile As Object, Optional sUserId As String = "", Optional iPreviousGroup As Integer = 0) As Boolean
+            txtUserId.Text = sLogin
+            txtUserName.Text = sLogin & " name"
+            cboUserGroup.SelectedValue = iGroup
+            If oGroupFile IsNot Nothing Then cboGroupFile.ReturnID(oGroupFile, "GroupCode")
+            Return User.gf_Validate(Errors, txtUserId, txtUserName, cboUserGroup, sUserId, cboGroupFile, iPreviousGroup)
+        End Function
+
+        Public Function Save(Optional sUserId As String = "", Optional iPreviousGroup As Integer = 0) As Boolean
+            Return User.gf_SaveRecord(sUserId, txtUserId, txtUserName, cboUserGroup, cboGroupFile, iPreviousGroup)
+        End Function
+    End Class
+
     Public Function StoredPassword(sLicPath As String) As String
         Dim ds As New DataSet
         ds.ReadXml(sLicPath)
