@@ -374,10 +374,10 @@ Public Class clsFinIntegrateUser
             Try
                 objDirSearcher.SearchScope = DirectoryServices.SearchScope.Subtree
                 objDirSearcher.Filter = "(&(objectClass=User)(sAMAccountName=" & SLdapPath & "))"
-                ' No search root is set, so this searcher looks in the default domain of the
-                ' current Windows context, and only its result decides the outcome.
-                Dim search As New DirectoryServices.DirectorySearcher()
-                search.Filter = String.Format("((SAMAccountName={0}))", EscapeLdapFilterValue(ExtractUserName(SLdapPath)))
+                ' This searcher looks under the configured server and domain, and only its result
+                ' decides the outcome.
+                Dim search As New DirectoryServices.DirectorySearcher(objDirEntry)
+                search.Filter = String.Format("(SAMAccountName={0})", EscapeLdapFilterValue(ExtractUserName(SLdapPath)))
                 search.PropertiesToLoad.Add("SAMAccountName")
                 ' FindOne returns Nothing when there is no match. Any exception, such as an
                 ' unreachable server, is reported as the same invalid user error below.

@@ -1,11 +1,12 @@
 ''' <summary>
-''' Starts the SQL Server stand-in on a free loopback port for the tests of its collection, with a
-''' FinIntegrate folder whose instance file points at it, and stops it after them.
+''' Starts the SQL Server stand-in on a free loopback port, with a FinIntegrate folder whose instance
+''' file points at it, and the directory stand-in on 127.0.0.1:389; stops both after the tests.
 ''' </summary>
 Public Class StandIns
     Implements IDisposable
 
     Private ReadOnly sqlServer As Process
+    Private ReadOnly sDirectoryFolder As String = NewFolder()
 
     Public Sub New()
         Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
@@ -21,10 +22,12 @@ Public Class StandIns
         ds.ReadXml(Path.Combine(sShipped, "LocalSQLInstance.xml"))
         ds.Tables("Instance").Rows(0)("Server") = "127.0.0.1," & iPort
         ds.WriteXml(Path.Combine(FinIntegrateFolder, "LocalSQLInstance.xml"))
+        Process.Start("sh", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ActiveDirectory", "start") & """ " & sDirectoryFolder).WaitForExit()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         sqlServer.Kill()
+        Process.Start("kill", File.ReadAllText(Path.Combine(sDirectoryFolder, "slapd.pid"))).WaitForExit()
     End Sub
 End Class
 
