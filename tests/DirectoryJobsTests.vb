@@ -71,4 +71,14 @@ Public Class DirectoryJobsTests
             Assert.Equal(Message("InvalidADUser"), form.Errors.GetError(form.txtUserId))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AFailedDatabaseUpdateLeavesTheDataFileAsItWas()
+        Validate("127.0.0.1", "example.com")
+        clsConnection.strConnection = "Data Source=127.0.0.1,1;Connect Timeout=2"
+        Assert.Single(Answering(DialogResult.OK, Sub() Assert.False(settings.gf_SaveRecord(txtIP(0), txtIP(1), txtIP(2), txtIP(3), txtDomain))))
+        Dim ds As New DataSet
+        ds.ReadXml(sDataLocationPath)
+        Assert.Equal(0, ds.Tables("ActiveDirectory").Rows.Count)
+    End Sub
 End Class

@@ -26,6 +26,13 @@ Public Class HelperTests
         Assert.Single(Answering(DialogResult.No, Sub() answer = clsData.gf_CloseForm(dirty, clsData.Modified.Dirty)))
         Assert.Equal(DialogResult.No, answer)
         Assert.True(dirty.IsDisposed)
+        Dim tabs As New TabControl, panel As New VbPowerPack.BlendPanel, kept As New Form
+        tabs.TabPages.AddRange({New TabPage, New TabPage})
+        panel.Controls.Add(tabs)
+        kept.Controls.Add(panel)
+        Answering(DialogResult.Cancel, Sub() clsData.gf_CloseForm(kept, clsData.Modified.Dirty))
+        Assert.True(kept.Visible)
+        Assert.Equal(1, tabs.SelectedIndex)
 
         Assert.Equal(DialogResult.None, clsData.gf_CloseForm(clsData.Modified.Clean))
         Assert.Equal({"Save the changes?"}, Answering(DialogResult.Yes, Sub() answer = clsData.gf_CloseForm(clsData.Modified.Dirty)))
