@@ -53,19 +53,24 @@ Module Program
                 If message Is Nothing Then Exit Do
                 Dim reply As New MemoryStream
                 Dim w As New BinaryWriter(reply)
-                Select Case type
-                    Case &H12
-                        w.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
-                    Case &H10
-                        WriteLoginAck(w)
-                    Case &H1
-                        Dim iStart As Integer = BitConverter.ToInt32(message, 0)
-                        Answer(w, Encoding.Unicode.GetString(message, iStart, message.Length - iStart), New List(Of Parameter), False)
-                    Case &H3
-                        AnswerRpc(w, message)
-                    Case Else
-                        WriteDone(w, &HFD, 0, 0)
-                End Select
+                Try
+                    Select Case type
+                        Case &H12
+                            w.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
+                        Case &H10
+                            WriteLoginAck(w)
+                        Case &H1
+                            Dim iStart As Integer = BitConverter.ToInt32(message, 0)
+                            Answer(w, Encoding.Unicode.GetString(message, iStart, message.Length - iStart), New List(Of Parameter), False)
+                        Case &H3
+                            AnswerRpc(w, message)
+                        Case Else
+                            WriteDone(w, &HFD, 0, 0)
+                    End Select
+                Catch ex As Exception
+                    reply.SetLength(0)
+                    WriteError(w, ex.Message)
+                End Try
                 Send(stream, reply.ToArray())
             Loop
         End Using
