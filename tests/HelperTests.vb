@@ -93,7 +93,7 @@ Public Class HelperTests
         Dim errors As New ErrorProvider, txtFile As New TextBox
         Assert.True(clsExtended.gf_DetermineIfFileExists(ShippedLic, errors, txtFile))
         Assert.False(clsExtended.gf_DetermineIfFileExists(ShippedLic & ".missing", errors, txtFile))
-        Assert.Equal("[?:FileNotExits]", errors.GetError(txtFile))
+        Assert.Equal("File does not exist.", errors.GetError(txtFile))
     End Sub
 
     <Fact>

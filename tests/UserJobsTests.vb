@@ -74,6 +74,12 @@ Public Class UserJobsTests
             Assert.True(form.Save(sAdmin, 2))
             Assert.Equal({"4 1"}, AccessRows(sAdmin))
             Assert.Equal("Renamed", Query("SELECT UserName FROM M_User WHERE LoginId = " & sAdmin).Rows(0)(0))
+
+            Dim iUsers As Integer = Query("SELECT * FROM M_User").Rows.Count
+            form.FillAndValidate("JDOE", 3, 1)
+            Dim shown = Answering(DialogResult.OK, Sub() Assert.False(form.Save()))
+            Assert.Equal({"User login already present!"}, shown)
+            Assert.Equal(iUsers, Query("SELECT * FROM M_User").Rows.Count)
         End Using
     End Sub
 
