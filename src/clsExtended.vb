@@ -134,7 +134,7 @@ Public Class clsExtended
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray())
         Catch ex As Exception
-            Return ex.Message
+            Throw
         End Try
     End Function
     Public Shared Function Decrypt(ByVal strText As String, ByVal sDecrKey As String) As String
@@ -155,7 +155,7 @@ Public Class clsExtended
             Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
             Return encoding.GetString(ms.ToArray())
         Catch ex As Exception
-            Return ex.Message
+            Throw
         End Try
     End Function
 End Class

@@ -76,7 +76,8 @@ Public Class HelperTests
         Dim sEncrypted As String = clsExtended.Encrypt("pass word", Key)
         Assert.NotEqual("pass word", sEncrypted)
         Assert.Equal("pass word", clsExtended.Decrypt(sEncrypted, Key))
-        Assert.NotEqual("pass word", clsExtended.Decrypt(sEncrypted, "OTHERKEY"))
+        Assert.ThrowsAny(Of Exception)(Function() clsExtended.Decrypt(sEncrypted, "OTHERKEY"))
+        Assert.ThrowsAny(Of Exception)(Function() clsExtended.Decrypt("not base64", Key))
     End Sub
 
     <Fact>
