@@ -82,7 +82,7 @@ Public MustInherit Class clsData
                     Case MsgBoxResult.Cancel
                         inForm.Show()
                         inForm.Refresh()
-                        objTabCntrol.SelectedIndex = 1
+                        If Not objTabCntrol Is Nothing Then objTabCntrol.SelectedIndex = 1
                     Case MsgBoxResult.No
                         inForm.Dispose()
                     Case MsgBoxResult.Yes

@@ -33,6 +33,10 @@ Public Class HelperTests
         Answering(DialogResult.Cancel, Sub() clsData.gf_CloseForm(kept, clsData.Modified.Dirty))
         Assert.True(kept.Visible)
         Assert.Equal(1, tabs.SelectedIndex)
+        Dim plain As New Form
+        plain.Show()
+        Answering(DialogResult.Cancel, Sub() answer = clsData.gf_CloseForm(plain, clsData.Modified.Dirty))
+        Assert.Equal(DialogResult.Cancel, answer)
 
         Assert.Equal(DialogResult.None, clsData.gf_CloseForm(clsData.Modified.Clean))
         Assert.Equal({"Save the changes?"}, Answering(DialogResult.Yes, Sub() answer = clsData.gf_CloseForm(clsData.Modified.Dirty)))
