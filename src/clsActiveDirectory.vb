@@ -38,7 +38,8 @@ Public Class clsActiveDirectory
 
     ''' <summary>
     ''' Fills the four address boxes and the domain box from the first ActiveDirectory row.
-    ''' blnCloseForm comes back True when no database connection can be loaded.
+    ''' blnCloseForm comes back True when no database connection can be loaded, or when loading
+    ''' fails, after the error is shown.
     ''' </summary>
     Public Overloads Function gf_IntializeForm(ByRef txtIP1 As FinIntegrateADUserControl.FinIntegrateADUser_IPNumberBox, ByRef txtIP2 As FinIntegrateADUserControl.FinIntegrateADUser_IPNumberBox, ByRef txtIP3 As FinIntegrateADUserControl.FinIntegrateADUser_IPNumberBox, ByRef txtIP4 As FinIntegrateADUserControl.FinIntegrateADUser_IPNumberBox, ByRef txtDomainName As TextBox, ByRef blnCloseForm As Boolean) As Boolean
         Try
@@ -100,6 +101,8 @@ Public Class clsActiveDirectory
             End If
 
         Catch ex As Exception
+            blnCloseForm = True
+            gclsError.gf_ErrorHandler(ex, False)
         End Try
     End Function
 

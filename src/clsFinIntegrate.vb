@@ -36,7 +36,7 @@ Public Class clsFinIntegrate
                 End If
             End With
         Catch ex As Exception
-
+            gclsError.gf_ErrorHandler(ex, False)
         End Try
     End Function
 

@@ -42,7 +42,7 @@ Public Class clsFinIntegrateUser
             If clsConnection.strConnection = "" Then
                 tblFinIntegrate = New DataTable
                 ' IndexOf returns -1 when there is no "FinIntegrate" table, and Tables(-1) throws.
-                ' The empty Catch then leaves the form unfilled with blnCloseForm still False.
+                ' The Catch then shows the error and sets blnCloseForm.
                 tblFinIntegrate = lDSMain.Tables(lDSMain.Tables.IndexOf("FinIntegrate"))
 
                 strFinIntegrateConfig = ""
@@ -120,6 +120,8 @@ Public Class clsFinIntegrateUser
                 End With
             End If
         Catch ex As Exception
+            blnCloseForm = True
+            gclsError.gf_ErrorHandler(ex, False)
         End Try
     End Function
 #End Region

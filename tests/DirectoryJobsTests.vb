@@ -29,6 +29,10 @@ Public Class DirectoryJobsTests
         lDSMain.Tables("ActiveDirectory").Rows.Add("10.1.2.3", "corp.example.com")
         settings.gf_IntializeForm(txtIP(0), txtIP(1), txtIP(2), txtIP(3), txtDomain, blnCloseForm)
         Assert.Equal({"10", "1", "2", "3", "corp.example.com"}, {txtIP(0).Text, txtIP(1).Text, txtIP(2).Text, txtIP(3).Text, txtDomain.Text})
+        lDSMain.Tables.Remove("ActiveDirectory")
+        clsConnection.strConnection = ""
+        Assert.Single(Answering(DialogResult.OK, Sub() settings.gf_IntializeForm(txtIP(0), txtIP(1), txtIP(2), txtIP(3), txtDomain, blnCloseForm)))
+        Assert.True(blnCloseForm)
     End Sub
 
     <Fact>
