@@ -238,7 +238,7 @@ Public Class clsFinIntegrateUser
 
             ' The @LoginId parameter is sent even when the SQL does not reference it; SQL Server
             ' ignores an unused parameter.
-            dsTemp = RunQuery(strSql, CreateParameter("@UserLogin", txtObject.Text), CreateParameter("@LoginId", sUserId))
+            dsTemp = RunQuery(strSql, CreateParameter("@UserLogin", ExtractUserName(txtObject.Text)), CreateParameter("@LoginId", sUserId))
 
             With dsTemp
                 If .Tables.Count > 0 Then
@@ -521,7 +521,7 @@ Public Class clsFinIntegrateUser
                 dsTemp = Nothing
 
                 For iLoopCounter = 0 To arrList.Count - 1
-                    If txtUserId.Text.ToLower() = arrList(iLoopCounter).ToString().ToLower() Then
+                    If ExtractUserName(txtUserId.Text).ToLower() = arrList(iLoopCounter).ToString().ToLower() Then
                         gclsError.gf_ErrorHandler("InvalidUserLogin", MessageBoxButtons.OK, MessageBoxIcon.Error, False)
                         gf_SaveRecord = False
                         Exit Function

@@ -36,6 +36,8 @@ Public Class UserJobsTests
             Assert.Equal(Message("UserId"), form.Errors.GetError(form.txtUserId))
             Assert.False(form.FillAndValidate("jdoe", 3, 1))
             Assert.Equal(Message("RedundantUserId"), form.Errors.GetError(form.txtUserId))
+            Assert.False(form.FillAndValidate("DOMAIN\jdoe", 3, 1))
+            Assert.Equal(Message("RedundantUserId"), form.Errors.GetError(form.txtUserId))
             Assert.False(form.FillAndValidate("newuser", 0, 1))
             Assert.Equal(Message("UserGroup"), form.Errors.GetError(form.cboUserGroup))
             form.cboGroupFile.ReturnID(-1, "GroupCode")
@@ -76,7 +78,7 @@ Public Class UserJobsTests
             Assert.Equal("Renamed", Query("SELECT UserName FROM M_User WHERE LoginId = " & sAdmin).Rows(0)(0))
 
             Dim iUsers As Integer = Query("SELECT * FROM M_User").Rows.Count
-            form.FillAndValidate("JDOE", 3, 1)
+            form.FillAndValidate("DOMAIN\JDOE", 3, 1)
             Dim shown = Answering(DialogResult.OK, Sub() Assert.False(form.Save()))
             Assert.Equal({"User login already present!"}, shown)
             Assert.Equal(iUsers, Query("SELECT * FROM M_User").Rows.Count)
