@@ -557,7 +557,7 @@ Public Class clsFinIntegrateUser
     ''' <summary>
     ''' For a new user, group 2 gets one access row per M_GroupProfile GroupCode, and any other
     ''' group gets a single row with the chosen group file code. For an existing user, rows change
-    ''' only when the group changed.
+    ''' when the group changed, or when it is not group 2, so a new group file is saved.
     ''' </summary>
     Private Sub SaveM_UserGroup_Access(ByRef cboUserGroup As ComboBox, ByRef sUserId As String, _
                                        ByRef RtnLoginId As Integer, ByRef iPreviousGroupId As Integer, _
@@ -598,7 +598,7 @@ Public Class clsFinIntegrateUser
                 End If
             Else
                 ' $Editing the Access Account
-                If (iPreviousGroupId <> cboUserGroup.SelectedValue) Then
+                If (iPreviousGroupId <> cboUserGroup.SelectedValue) Or (cboUserGroup.SelectedValue <> 2) Then
 
                     ' $Processing the Comboboxes
                     If (cboUserGroup.SelectedValue <> 2) Then
@@ -619,8 +619,11 @@ Public Class clsFinIntegrateUser
                                            CreateParameter("@GroupCode", cboFinIntegrateGroupFile.Text("GroupCode")), _
                                            CreateParameter("@LoginId", sUserId))
                             Else
-                                ' The row is matched by the newly chosen GroupCode, so a row
-                                ' changes only when that code already exists for this login.
+                                ' The row first takes the newly chosen GroupCode, so the update
+                                ' below matches it.
+                                strSQL = "UPDATE M_UserGroup_Access SET GroupCode=@GroupCode WHERE LoginId=@LoginId"
+                                RunCommand(strSQL, CreateParameter("@GroupCode", cboFinIntegrateGroupFile.Text("GroupCode")), _
+                                           CreateParameter("@LoginId", sUserId))
                                 strSQL = "UPDATE M_UserGroup_Access SET Fin_UserGroupCode=@Fin_UserGroupCode " & _
                                          "WHERE GroupCode=@GroupCode AND LoginId=@LoginId "
                                 RunCommand(strSQL, CreateParameter("@Fin_UserGroupCode", cboUserGroup.SelectedValue), _

@@ -69,7 +69,14 @@ Public Class UserJobsTests
             Assert.True(form.Save())
             Dim user As DataRow = Query("SELECT * FROM M_User WHERE UserLogin = 'clerk'").Rows(0)
             Assert.Equal({"DOMAIN\clerk name", ""}, {user("UserName"), user("UserPassword")})
-            Assert.Equal({"3 2"}, AccessRows(user("LoginId").ToString))
+            Dim sClerk As String = user("LoginId").ToString
+            Assert.Equal({"3 2"}, AccessRows(sClerk))
+            form.FillAndValidate("clerk", 3, 1)
+            Assert.True(form.Save(sClerk, 3))
+            Assert.Equal({"3 1"}, AccessRows(sClerk))
+            form.FillAndValidate("clerk", 4, 2)
+            Assert.True(form.Save(sClerk, 3))
+            Assert.Equal({"4 2"}, AccessRows(sClerk))
 
             form.FillAndValidate("admin2", 4, 1)
             form.txtUserName.Text = "Renamed"
