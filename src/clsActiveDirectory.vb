@@ -202,11 +202,11 @@ Public Class clsActiveDirectory
                 ' A domain of "corp.example.com" becomes "DC=corp,DC=example,DC=com".
                 Dim strSplit() As String = strDomain.Split("."c)
                 Dim strDesiredDomain As String = String.Empty
-                For Each strDomainItem As String In strSplit
-                    If strSplit(strSplit.Length - 1).Equals(strDomainItem) Then
-                        strDesiredDomain &= "DC=" & strDomainItem
+                For iDomainItem As Integer = 0 To strSplit.Length - 1
+                    If iDomainItem = strSplit.Length - 1 Then
+                        strDesiredDomain &= "DC=" & strSplit(iDomainItem)
                     Else
-                        strDesiredDomain &= "DC=" & strDomainItem & ","
+                        strDesiredDomain &= "DC=" & strSplit(iDomainItem) & ","
                     End If
                 Next
 

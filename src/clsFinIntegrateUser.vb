@@ -358,12 +358,12 @@ Public Class clsFinIntegrateUser
             ' "DC=a,DC=b,DC=c".
             sDomainGroup = sFlatDomainName.Split(".")
             sDomainName = String.Empty
-            For Each sSubDomain As String In sDomainGroup
-                If sDomainGroup(sDomainGroup.Length - 1).Equals(sSubDomain) Then
+            For iSubDomain As Integer = 0 To sDomainGroup.Length - 1
+                If iSubDomain = sDomainGroup.Length - 1 Then
                     ' $Last Value
-                    sDomainName = sDomainName & "DC=" & sSubDomain
+                    sDomainName = sDomainName & "DC=" & sDomainGroup(iSubDomain)
                 Else
-                    sDomainName = sDomainName & "DC=" & sSubDomain & ","
+                    sDomainName = sDomainName & "DC=" & sDomainGroup(iSubDomain) & ","
                 End If
             Next
 
