@@ -33,7 +33,7 @@ Public Class clsResetPassword
         Dim fs As FileStream
         Dim ds As Data.DataSet
         Try
-            gf_SaveRecord = True
+            gf_SaveRecord = False
             ds = New Data.DataSet
             dtblSecurities = New Data.DataTable
             sFilePath = Application.StartupPath & "\FinIntegrateADUser_Securities.lic"
@@ -55,6 +55,7 @@ Public Class clsResetPassword
 
                         row(0).Item("UserPassword") = Encryptedpass
                         ds.WriteXml(sFilePath, Data.XmlWriteMode.WriteSchema)
+                        gf_SaveRecord = True
                     End If
                 End If
             End With
