@@ -19,7 +19,6 @@ Public Class clsLogin
                 lDSMain.ReadXml(fs)
                 fs.Close()
             Else
-                lDSMain = New Data.DataSet
                 With dtblCompany
                     .TableName = "FinIntegrate"
                     .Columns.Add("FinIntegrateLocation", GetType(System.String))
@@ -44,7 +43,6 @@ Public Class clsLogin
         Dim dtblCompany As Data.DataTable
         Dim dtblSecurities As Data.DataTable
         Dim sUserPassword As String
-        Dim sPassword As String
         Dim Decryptedpass As String
         Dim sFilePath As String
         Dim fs As FileStream
@@ -52,7 +50,6 @@ Public Class clsLogin
         Try
             gf_RetrieveRecord = False
             ds = New Data.DataSet
-            dtblSecurities = New Data.DataTable
             sFilePath = Application.StartupPath & "\FinIntegrateADUser_Securities.lic"
             fs = New FileStream(sFilePath, FileMode.Open)
             Try
@@ -89,7 +86,6 @@ Public Class clsLogin
                 End If
             End With
 
-            dtblCompany = New Data.DataTable
             dtblCompany = ds.Tables(ds.Tables.IndexOf("M_CompanyProfile"))
             With dtblCompany
                 If .Rows.Count > 0 Then

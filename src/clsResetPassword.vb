@@ -35,7 +35,6 @@ Public Class clsResetPassword
         Try
             gf_SaveRecord = False
             ds = New Data.DataSet
-            dtblSecurities = New Data.DataTable
             sFilePath = Application.StartupPath & "\FinIntegrateADUser_Securities.lic"
             fs = New FileStream(sFilePath, FileMode.Open)
             Try

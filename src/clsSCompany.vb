@@ -15,7 +15,6 @@ Public Class clsSCompany
             ds.ReadXml(fs)
             fs.Close()
             fs.Dispose()
-            dtblCompany = New Data.DataTable
             dtblCompany = ds.Tables(ds.Tables.IndexOf("M_CompanyProfile"))
             With dtblCompany
                 If .Rows.Count > 0 Then
@@ -51,7 +50,6 @@ Public Class clsSCompany
             ds.ReadXml(fs)
             fs.Close()
             fs.Dispose()
-            dtblCompany = New Data.DataTable
             dtblCompany = ds.Tables(ds.Tables.IndexOf("M_CompanyProfile"))
             With dtblCompany
                 If .Rows.Count > 0 Then

@@ -10,12 +10,10 @@ Public Class clsUser
 
 #Region "\ Control Procedures /"
     Public Overloads Function gf_IntializeForm(ByRef sPath As String, ByRef txtUserID As TextBox, ByRef txtUserName As TextBox) As Boolean
-        Dim dtblCompany As Data.DataTable
         Dim fs As FileStream
         Dim ds As Data.DataSet
         Try
             ds = New Data.DataSet
-            dtblCompany = New Data.DataTable
             fs = New FileStream(sPath, FileMode.Open)
             ds.ReadXml(fs)
             fs.Close()
@@ -94,7 +92,6 @@ Public Class clsUser
             ds.ReadXml(fs)
             fs.Close()
             fs.Dispose()
-            dtblSecurities = New Data.DataTable
             dtblSecurities = ds.Tables(ds.Tables.IndexOf("M_SecurityInformation"))
             With dtblSecurities
                 If .Rows.Count > 0 Then
