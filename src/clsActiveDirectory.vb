@@ -79,7 +79,6 @@ Public Class clsActiveDirectory
             ' FinIntegrateLocation value in the FinIntegrate table.
             If clsConnection.strConnection = "" Then
                 Dim dtblSource As DataTable
-                dtblSource = New DataTable
 
                 With lDSMain
                     dtblSource = .Tables(.Tables.IndexOf("FinIntegrate"))
@@ -164,7 +163,7 @@ Public Class clsActiveDirectory
                     Exit Function
                 End If
 
-                If gf_Validate(ErrorProvider, txtIP2) = False Then
+                If gf_Validate(ErrorProvider, txtIP3) = False Then
                     gf_Validate = False
                     Exit Function
                 End If
