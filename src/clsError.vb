@@ -32,7 +32,6 @@ Public Class clsError
 
 
     Public Sub New()
-        clsresourcesError = New clsError.resourcesError
         clsError.resourcesError.InitializeResources()
 
     End Sub
@@ -50,7 +49,5 @@ Public Class clsError
         End If
 
     End Function
-
-    Private clsresourcesError As clsError.resourcesError
 
 End Class
