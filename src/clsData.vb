@@ -52,7 +52,6 @@ Public MustInherit Class clsData
         frmName.KeyPreview = True
         frmName.Show()
         frmName.StartPosition = FormStartPosition.CenterScreen
-        frmName.MaximizeBox = True
         frmName.BringToFront()
     End Sub
     Public Shared Function gf_CloseForm(ByVal inForm As Form, ByVal blnDirty As clsData.Modified) As System.Windows.Forms.DialogResult
@@ -68,10 +67,8 @@ Public MustInherit Class clsData
                     If TypeOf objChildBlend Is TabControl Then
                         objTabCntrol = objChildBlend
                         Exit For
-                    Else
                     End If
                 Next
-            Else
             End If
         Next
 
@@ -79,13 +76,13 @@ Public MustInherit Class clsData
             If blnDirty = Modified.Dirty Then
                 intResult = MessageBox.Show("Save the changes?", "", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Information)
                 Select Case intResult
-                    Case MsgBoxResult.Cancel
+                    Case DialogResult.Cancel
                         inForm.Show()
                         inForm.Refresh()
                         If Not objTabCntrol Is Nothing Then objTabCntrol.SelectedIndex = 1
-                    Case MsgBoxResult.No
+                    Case DialogResult.No
                         inForm.Dispose()
-                    Case MsgBoxResult.Yes
+                    Case DialogResult.Yes
                 End Select
             Else
                 inForm.Close()
