@@ -63,13 +63,10 @@ Public Class clsExtended
     Public Shared Function gf_PasswordVerification(ByRef sPassword As String, ByRef sPath As String) As Boolean
         Dim dtbTable As DataTable
         Dim dstDataSet As DataSet
-        Dim blnFlag As Boolean
         Dim Dr As DataRow()
         Dim fs As IO.FileStream
         Try
             dstDataSet = New DataSet
-            dtbTable = New DataTable
-            blnFlag = False
             fs = New IO.FileStream(sPath, IO.FileMode.Open)
             Dim xmlSettings As New Xml.XmlReaderSettings()
             xmlSettings.DtdProcessing = Xml.DtdProcessing.Parse
@@ -122,40 +119,31 @@ Public Class clsExtended
         Dim byKey() As Byte = {}
         Dim IV() As Byte = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
 
-        Try
-            byKey = System.Text.Encoding.UTF8.GetBytes(Microsoft.VisualBasic.Left(strEncrKey, 8))
+        byKey = System.Text.Encoding.UTF8.GetBytes(Microsoft.VisualBasic.Left(strEncrKey, 8))
 
-            Dim des As New DESCryptoServiceProvider()
-            Dim inputByteArray() As Byte = Encoding.UTF8.GetBytes(strText)
-            Dim ms As New System.IO.MemoryStream()
-            Dim cs As New CryptoStream(ms, des.CreateEncryptor(byKey, IV), CryptoStreamMode.Write)
+        Dim des As New DESCryptoServiceProvider()
+        Dim inputByteArray() As Byte = Encoding.UTF8.GetBytes(strText)
+        Dim ms As New System.IO.MemoryStream()
+        Dim cs As New CryptoStream(ms, des.CreateEncryptor(byKey, IV), CryptoStreamMode.Write)
 
-            cs.Write(inputByteArray, 0, inputByteArray.Length)
-            cs.FlushFinalBlock()
-            Return Convert.ToBase64String(ms.ToArray())
-        Catch ex As Exception
-            Throw
-        End Try
+        cs.Write(inputByteArray, 0, inputByteArray.Length)
+        cs.FlushFinalBlock()
+        Return Convert.ToBase64String(ms.ToArray())
     End Function
     Public Shared Function Decrypt(ByVal strText As String, ByVal sDecrKey As String) As String
         Dim byKey() As Byte = {}
         Dim IV() As Byte = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
-        Dim inputByteArray() As Byte = New Byte(strText.Length) {}
+        Dim inputByteArray() As Byte
 
-        Try
-            byKey = System.Text.Encoding.UTF8.GetBytes(Microsoft.VisualBasic.Left(sDecrKey, 8))
-            Dim des As New DESCryptoServiceProvider()
-            inputByteArray = Convert.FromBase64String(strText)
-            Dim ms As New System.IO.MemoryStream()
-            Dim cs As New CryptoStream(ms, des.CreateDecryptor(byKey, IV), CryptoStreamMode.Write)
+        byKey = System.Text.Encoding.UTF8.GetBytes(Microsoft.VisualBasic.Left(sDecrKey, 8))
+        Dim des As New DESCryptoServiceProvider()
+        inputByteArray = Convert.FromBase64String(strText)
+        Dim ms As New System.IO.MemoryStream()
+        Dim cs As New CryptoStream(ms, des.CreateDecryptor(byKey, IV), CryptoStreamMode.Write)
 
-            cs.Write(inputByteArray, 0, inputByteArray.Length)
-            cs.FlushFinalBlock()
+        cs.Write(inputByteArray, 0, inputByteArray.Length)
+        cs.FlushFinalBlock()
 
-            Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-            Return encoding.GetString(ms.ToArray())
-        Catch ex As Exception
-            Throw
-        End Try
+        Return Encoding.UTF8.GetString(ms.ToArray())
     End Function
 End Class
