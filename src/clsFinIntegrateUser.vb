@@ -40,7 +40,6 @@ Public Class clsFinIntegrateUser
             ' The connection string is shared, so connection info is loaded only by the first form
             ' that finds it empty.
             If clsConnection.strConnection = "" Then
-                tblFinIntegrate = New DataTable
                 ' IndexOf returns -1 when there is no "FinIntegrate" table, and Tables(-1) throws.
                 ' The Catch then shows the error and sets blnCloseForm.
                 tblFinIntegrate = lDSMain.Tables(lDSMain.Tables.IndexOf("FinIntegrate"))
@@ -139,7 +138,7 @@ Public Class clsFinIntegrateUser
                                 ByRef iPreviousGroupId As Integer, _
                                 Optional ByRef bIsDelete As Boolean = False) As Boolean
         Try
-            Dim sName As String
+            Dim sGroupCode As String
 
             gf_Validate = True
 
@@ -168,8 +167,8 @@ Public Class clsFinIntegrateUser
                 ' Under Option Strict Off the selected value is converted to a string for the
                 ' comparisons below. The blank row added in retrieve mode has an empty name, so
                 ' the Text check above already rejects it.
-                sName = cboUserGroup.SelectedValue
-                If sName <> "2" Then
+                sGroupCode = cboUserGroup.SelectedValue
+                If sGroupCode <> "2" Then
                     If cboFinIntegrateGroupFile.Text.Trim() = "" Then
                         ErrorProvider.SetError(cboFinIntegrateGroupFile, clsError.resourcesError.GetString("DefineFinIntegrateGrpFile"))
                         gf_Validate = False
@@ -180,7 +179,7 @@ Public Class clsFinIntegrateUser
                 ' Only existing users moving out of group 2 are checked; new users never are.
                 If sUserId <> "" Then
                     If (iPreviousGroupId = 2) Then
-                        If (sName <> "2") Then
+                        If (sGroupCode <> "2") Then
                             If gf_ValidateAdminUser(ErrorProvider, sUserId, cboUserGroup, bIsDelete) = False Then
                                 gf_Validate = False
                                 Exit Function
@@ -278,7 +277,6 @@ Public Class clsFinIntegrateUser
 
             ErrorProvider.Clear()
 
-            dsTemp = New DataSet
             ' Counts access rows, not users. A group 2 user has one row per group profile, but any
             ' single row from another login is enough to pass.
             strSql = "SELECT * FROM M_UserGroup_Access WITH (NOLOCK) WHERE Fin_UserGroupCode = 2 AND LoginId <> @LoginId"
@@ -314,15 +312,10 @@ Public Class clsFinIntegrateUser
 
     Private Function gf_ValidateActiveDirectory(ByRef ErrorProvider As ErrorProvider, ByRef txtUserId As TextBox) As Boolean
         Try
-            Dim SString As String
-            Dim SLdapPath As String
-            Dim SDomain As String
+            Dim sDomain As String
             Dim sServer As String
             Dim sDomainGroup() As String
-            Dim sFlatDomainName As String
             Dim sDomainName As String
-            Dim strSql As String
-            Dim sDirectoryPath As String
             Dim objDirEntry As System.DirectoryServices.DirectoryEntry
             Dim objDirSearcher As System.DirectoryServices.DirectorySearcher
             Dim tblTemp As DataTable
@@ -332,7 +325,6 @@ Public Class clsFinIntegrateUser
 
             sServer = ""
             sDomain = ""
-            tblTemp = New DataTable
 
             With lDSMain
                 tblTemp = .Tables(.Tables.IndexOf("ActiveDirectory"))
@@ -345,18 +337,9 @@ Public Class clsFinIntegrateUser
                 End If
             End With
 
-            ' $Server Name
-            sServer = sServer
-            ' $Domain Name
-            sDomainName = sDomain
-
-            SLdapPath = sDomainName + "\" + txtUserId.Text
-
-            ' $Domain Group
-            sFlatDomainName = sDomainName
             ' The dotted domain becomes a distinguished name, e.g. "a.b.c" becomes
             ' "DC=a,DC=b,DC=c".
-            sDomainGroup = sFlatDomainName.Split(".")
+            sDomainGroup = sDomain.Split(".")
             sDomainName = String.Empty
             For iSubDomain As Integer = 0 To sDomainGroup.Length - 1
                 If iSubDomain = sDomainGroup.Length - 1 Then
@@ -369,21 +352,17 @@ Public Class clsFinIntegrateUser
 
             objDirEntry = New System.DirectoryServices.DirectoryEntry( _
                                         "LDAP://" & sServer & "/CN=Users," & sDomainName)
-            sDirectoryPath = objDirEntry.Path
 
             objDirSearcher = New System.DirectoryServices.DirectorySearcher(objDirEntry)
 
             Try
                 objDirSearcher.SearchScope = DirectoryServices.SearchScope.Subtree
-                objDirSearcher.Filter = "(&(objectClass=User)(sAMAccountName=" & SLdapPath & "))"
-                ' This searcher looks under the configured server and domain, and only its result
-                ' decides the outcome.
-                Dim search As New DirectoryServices.DirectorySearcher(objDirEntry)
-                search.Filter = String.Format("(SAMAccountName={0})", EscapeLdapFilterValue(ExtractUserName(SLdapPath)))
-                search.PropertiesToLoad.Add("SAMAccountName")
+                ' The search looks under the configured server and domain for the short name.
+                objDirSearcher.Filter = String.Format("(SAMAccountName={0})", EscapeLdapFilterValue(ExtractUserName(txtUserId.Text)))
+                objDirSearcher.PropertiesToLoad.Add("SAMAccountName")
                 ' FindOne returns Nothing when there is no match. Any exception, such as an
                 ' unreachable server, is reported as the same invalid user error below.
-                itemIn = search.FindOne()
+                itemIn = objDirSearcher.FindOne()
 
                 If itemIn Is Nothing Then
                     ErrorProvider.SetError(txtUserId, clsError.resourcesError.GetString("InvalidADUser"))
@@ -470,7 +449,6 @@ Public Class clsFinIntegrateUser
                                   ByRef cboUserGroup As ComboBox, ByRef cboFinIntegrateGroupFile As FinIntegrateADUser_LookUp, _
                                   ByRef iPreviousGroupId As Integer) As Boolean
         Try
-            Dim strSql As String
             Dim dsTemp As DataSet
             Dim tblTemp As DataTable
             Dim arrList As ArrayList
@@ -482,10 +460,8 @@ Public Class clsFinIntegrateUser
             Dim I As Integer
             Dim iLoopCounter As Integer
             Dim sProcName As String
-            Dim iRtnLoginId As Integer
 
             gf_SaveRecord = True
-            dsTemp = New DataSet
             arrList = New ArrayList
 
             sqlLoginId = New SqlParameter("@LoginId", SqlDbType.Int)
@@ -500,7 +476,6 @@ Public Class clsFinIntegrateUser
                 sqlLoginId.Value = sUserId
             Else
                 ' $Generate new Login Id
-                dsTemp.Dispose()
                 ' The whole user table is loaded, and logins are compared case-insensitively in
                 ' memory across all users, whatever their password.
                 dsTemp = clsConnection.gf_ExecuteDataset("SELECT * FROM M_User WITH (NOLOCK)")
@@ -567,9 +542,6 @@ Public Class clsFinIntegrateUser
             Dim tblTemp As DataTable
             Dim strSQL As String
             Dim iIndex As Integer
-
-
-            dsTemp = New DataSet
 
             If sUserId = "" Then
                 If cboUserGroup.SelectedValue = 2 Then
@@ -714,7 +686,6 @@ Public Class clsFinIntegrateUser
             Dim tblTemp As DataTable
 
             gf_RetrieveRecord = True
-            dsTemp = New DataSet
 
             strSQL = "SELECT DISTINCT GroupCode, Fin_UserGroupCode " & _
                         "FROM M_User A WITH (NOLOCK) INNER JOIN M_UserGroup_Access B WITH (NOLOCK) ON A.LoginId= B.LoginId " & _
